@@ -1063,7 +1063,7 @@ Public Class GCodeGeometryBuilder
 
         ' For the fallback, if start and end also coincide, nothing is drawn and pathLenOut
         ' stays 0.
-        If Not arcCalcSuccess OrElse Math.IsNaN(radius) OrElse Math.IsInfinity(radius) OrElse radius <= 0.000001 Then
+        If Not arcCalcSuccess OrElse Double.IsNaN(radius) OrElse Double.IsInfinity(radius) OrElse radius <= 0.000001 Then
             ' Cannot draw arc, fall back to a straight line
             If startX <> endX OrElse startY <> endY OrElse startZ <> endZ Then
                 AddSegment(New Point3D(startX, startY, startZ),
