@@ -370,7 +370,7 @@ Public Class GTools
             Dim words = SplitString(trimmed)
             If words.Length = 0 Then Continue For
 
-            Dim cmd As String = words(0)
+            Dim cmd As String = words(0).Trim()
             If cmd = "G90" Then
                 absoluteMode = True
                 result.Add(trimmed) : Continue For
@@ -2377,7 +2377,7 @@ continueArc:
         Dim state As GCodeState = GetGCodeStateAtLine(gCodeLines, lineStartNumber)
         Dim result As String = GetStartupGCode(state, maxSafeZHeight, LaserMode)
         Dim gcodeList As New List(Of String)()
-        gcodeList.AddRange(result.Split({Environment.NewLine}, StringSplitOptions.None))
+        gcodeList.AddRange(result.Split({vbCrLf}, StringSplitOptions.None))
 
         ' Delete empty last line if produced after vbcrlf, we dont want that to throw off the caller
         If gcodeList(gcodeList.Count - 1) = "" Then
@@ -2689,7 +2689,7 @@ continueArc:
         Dim gcode As String = ""
         gcode &= "G21 ; Set units to millimeters" & Environment.NewLine
         gcode &= "G17 ; Select XY plane" & Environment.NewLine
-        gcode &= $"G20 F{feedRate} ; Set feed rate" & Environment.NewLine
+        gcode &= $"F{feedRate} ; Set feed rate" & Environment.NewLine
         gcode &= $"S{RPM} ; Set spindle speed" & Environment.NewLine
         gcode &= "G0 Z0 ; Move to safe height" & Environment.NewLine
 
