@@ -23,6 +23,8 @@ Public Class GToolsTests
     <Fact>
     Public Sub GetMaxSizeRectFollowsAbsoluteAndRelativeMoves()
         AssertRect(-2, -10, 12, 30, _tools.GetMaxSizeRect("G0 X10 Y5" & vbLf & "G1 X-2 Y20" & vbLf & "G91" & vbLf & "X5" & vbLf & "Y-30"))
+        ' A mode word followed by a move, and lower-case words, are read too.
+        AssertRect(10, 10, 5, 5, _tools.GetMaxSizeRect("G91 G0 X10 Y10" & vbLf & "x5 y5"))
     End Sub
 
     <Fact>
@@ -37,6 +39,10 @@ Public Class GToolsTests
         Dim straight = _tools.Create2DToolPathGraphicsPath(New List(Of String) From {"G2 X10 Y0 R2"})
         Assert.Equal(2, straight.PointCount)
         AssertRect(0, 0, 10, 0, straight.GetBounds())
+
+        ' G21 and G17 are no motions, a spaced G91 makes moves relative, and G02 is an arc.
+        Dim modal = _tools.Create2DToolPathGraphicsPath(New List(Of String) From {"G21 G17", "G91 G1 X5 Y0", "X5", "G90 G02 X20 Y0 I5 J0"})
+        AssertRect(0, 0, 20, 5, modal.GetBounds())
     End Sub
 
     <Fact>
@@ -176,6 +182,21 @@ Public Class GToolsTests
     End Sub
 
     <Fact>
+    Public Sub NumbersKeepTheDecimalPointUnderACommaCulture()
+        Dim saved = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Dim lines As New List(Of String) From {"G0 X1.5 Y2.25 Z0.5", "G1 X3"}
+            Assert.Equal({"G0 Z5.5", "G0 X3 Y2.25", "G0 Z0.5", "G17 F1000", ""}, _tools.JobStartUpGcode(lines, 2, 5.5, False))
+            AssertRect(1.5, 2.25, 1.5, 0, _tools.GetMaxSizeRect("G0 X1.5 Y2.25" & vbLf & "G1 X3"))
+            Assert.Equal("G1 X0 Y10.5", _tools.ConvertArcsToLines(New List(Of String) From {"G0 X10.5 Y0", "G3 X0 Y10.5 I-10.5 J0"}, 1).Last())
+            Assert.StartsWith("G99" & Environment.NewLine & "G00 X5 Y0 Z4.00", _tools.GenerateThreadMillingGCode(6, 10, 8.5, 1.5, 10, 2, 800, 200))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = saved
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub RotateCoordTurnsInTheChosenPlane()
         Dim quarter = Math.PI / 2
         AssertPoint({0, 1, 0}, _tools.RotateCoord(1, 0, 0, quarter, "G17"))
@@ -195,9 +216,14 @@ Public Class GToolsTests
         Dim lines As New List(Of String) From {"; header", "(part)", "T1 M6", "G01 X10 Y5", "M03 S1000"}
         Assert.Equal({"G1", "X10", "Y5", "M3", "S1000"}, _tools.ProcessG68GCode(lines))
 
-        ' With ForceG68 the G68 and G69 words themselves are dropped.
+        ' With ForceG68 the G68 and G69 words themselves are dropped, and moves turn about the given pivot.
         lines.InsertRange(3, {"G68 X0 Y0 R90", "G69"})
-        Assert.Equal({"X0", "Y0 R90", "G1", "X10", "Y5", "M3", "S1000"}, _tools.ProcessG68GCode(lines, True))
+        Assert.Equal({"X0", "Y0 R90", "G01 X10 Y5", "M3", "S1000"}, _tools.ProcessG68GCode(lines, True))
+        Assert.Equal({"G1 X10 Y10"}, _tools.ProcessG68GCode(New List(Of String) From {"G1 X10 Y0"}, True, 5, 5, 90))
+
+        ' A G68 line turns the moves after it about its point until G69.
+        Assert.Equal({"X0", "Y0 R90", "G1 X0 Y10", "G1", "X10", "Y0"},
+                     _tools.ProcessG68GCode(New List(Of String) From {"G68 X0 Y0 R90", "G1 X10 Y0", "G69", "G1 X10 Y0"}))
     End Sub
 
     <Fact>
@@ -206,9 +232,11 @@ Public Class GToolsTests
         Dim code = _tools.GenerateThreadMillGCode(GTools.ThreadType.M10, 3, 2, 12000, 500)
         Dim lines = code.Split({Environment.NewLine}, StringSplitOptions.RemoveEmptyEntries)
         Assert.Equal(2, lines.Count(Function(l) l = "G0 X-0.75 Y0 ; Position to start of helix"))
-        Assert.Contains("G3 I0.75 J0 ; Counterclockwise circle", lines)
-        Assert.Contains("G1 Z-0.75 ; Move down", lines)
-        Assert.Contains("G1 Z-1.5 ; Move down", lines)
+        ' Each pass is one helical turn in 72 steps of 5 degrees about (0,0), down to its depth.
+        Assert.Equal(144, lines.Count(Function(l) l.StartsWith("G3 X")))
+        Assert.Contains("G3 X-0.7471 Y-0.0654 Z-0.0208 I0.75 J0 ; Counterclockwise helix", lines)
+        Assert.Contains("G3 X-0.75 Y0 Z-1.5 I0.7471 J-0.0654 ; Counterclockwise helix", lines)
+        Assert.Contains("G3 X-0.75 Y0 Z-3 I0.7471 J-0.0654 ; Counterclockwise helix", lines)
         Assert.Contains("F500 ; Set feed rate", lines)
         Assert.DoesNotContain(lines, Function(l) l.StartsWith("G20"))
     End Sub
@@ -221,8 +249,10 @@ Public Class GToolsTests
         ' 10 / 1.5 rounds to 7, so eight passes: i = 0 to 7.
         Assert.Equal(8, code.Split({"I0.75 J0"}, StringSplitOptions.None).Length - 1)
         Assert.Equal(8, code.Split({"I-0.75 J0"}, StringSplitOptions.None).Length - 1)
-        Assert.Contains("X5 Y12" & vbCrLf, code)
-        Assert.DoesNotContain("Y13.5", code)
+        ' Each move is one line, climbing in Z by the pitch.
+        Assert.Contains(Environment.NewLine & "G02 F800 X5 Y0 I0.75 J0 Z1.00" & Environment.NewLine & "G03 F800 X5 Y0 I-0.75 J0 Z2.50" & Environment.NewLine, code)
+        Assert.Contains("G03 F800 X5 Y0 I-0.75 J0 Z13.00", code)
+        Assert.DoesNotContain("Z14.50", code)
         Assert.EndsWith("G00 Z10" & Environment.NewLine, code)
     End Sub
 End Class

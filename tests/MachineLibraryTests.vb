@@ -174,6 +174,20 @@ Public Class MachineLibraryTests
     End Sub
 
     <Fact>
+    Public Sub AStoreThatCannotBeReadIsNotOverwritten()
+        Directory.CreateDirectory(Path.GetDirectoryName(_store))
+        File.WriteAllLines(_store, {"last=user-x", "machine=v1|id=user-x|name=Mine"})
+        ' Another holder lets others write but not read.
+        Using New FileStream(_store, FileMode.Open, FileAccess.Read, FileShare.Write)
+            Assert.Equal(12, MachineLibrary.LoadAll().Count)
+            Assert.False(MachineLibrary.SaveAll(MachineLibrary.LoadAll()))
+            MachineLibrary.SetLastMachineId("user-y")
+            MachineLibrary.SetDefaultJobType("user-x", "Laser")
+        End Using
+        Assert.Equal({"last=user-x", "machine=v1|id=user-x|name=Mine"}, File.ReadAllLines(_store))
+    End Sub
+
+    <Fact>
     Public Sub DefaultJobTypeIsSetReadAndForgotten()
         Assert.Equal("", MachineLibrary.GetDefaultJobType("selrodex-qb2v2-1000x1000"))
         MachineLibrary.SetDefaultJobType("selrodex-qb2v2-1000x1000", " Pen / Knife ")

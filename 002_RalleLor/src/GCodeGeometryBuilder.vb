@@ -424,6 +424,10 @@ Public Class GCodeGeometryBuilder
         _ToolChangeMap.Clear()
         _HeaderJobType = JobType.Unknown
         _TotalEstimatedSeconds = 0.0
+        ' ZREF and stock notes come from this file alone.
+        _ZRefDeclared = False : _ZRefBed = False : _ZRefThickness = 0.0
+        _StockDeclared = False : _StockWidth = 0.0 : _StockHeight = 0.0 : _StockThickness = 0.0
+        _StockOriginX = 0.0 : _StockOriginY = 0.0 : _StockStartName = ""
         ' One time slot per source line, blank and comment lines included, so indexes match
         ' source line numbers. An empty input gives a zero-length array.
         Dim cum(gcodeLines.Count - 1) As Double
@@ -436,7 +440,7 @@ Public Class GCodeGeometryBuilder
             Dim line = StripLineNumber(rawLine.Trim())
             If line.StartsWith("(") OrElse line.StartsWith(";") OrElse line.StartsWith("%") Then
                 Dim upper = line.ToUpperInvariant()
-                If upper.Contains("PEN") OrElse upper.Contains("KNIFE") OrElse upper.Contains("DRAG KNIFE") Then
+                If System.Text.RegularExpressions.Regex.IsMatch(upper, "\bPEN\b") OrElse upper.Contains("KNIFE") OrElse upper.Contains("DRAG KNIFE") Then
                     _HeaderJobType = JobType.PenKnife : Exit For
                 ElseIf upper.Contains("PLASMA") OrElse upper.Contains("THC") Then
                     _HeaderJobType = JobType.Plasma : Exit For

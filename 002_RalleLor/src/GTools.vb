@@ -63,7 +63,7 @@ Public Class GTools
 
             For Each line As String In lines
                 ' Split the line into words
-                Dim words As String() = SplitString(line)
+                Dim words As String() = SplitString(line.ToUpper())
 
                 ' Continue if line empty
                 If words.Length = 0 Then Continue For
@@ -71,12 +71,12 @@ Public Class GTools
                 ' Loop through each word
                 Dim numWords As Integer = words.Length - 1
                 For i As Integer = 0 To numWords
-                    If words(i) = "G90" Then
+                    If words(i).Trim() = "G90" Then
                         absoluteMode = True
-                    ElseIf words(i) = "G91" Then
+                    ElseIf words(i).Trim() = "G91" Then
                         absoluteMode = False
                     ElseIf words(i).StartsWith("X") Then
-                        Dim x As Single = Single.Parse(words(i).Substring(1))
+                        Dim x As Single = Single.Parse(words(i).Substring(1), Globalization.CultureInfo.InvariantCulture)
                         If absoluteMode Then
                             currentX = x
                         Else
@@ -85,7 +85,7 @@ Public Class GTools
                         rectX2 = Math.Max(rectX2, currentX)
                         rectX1 = Math.Min(rectX1, currentX)
                     ElseIf words(i).StartsWith("Y") Then
-                        Dim y As Single = Single.Parse(words(i).Substring(1))
+                        Dim y As Single = Single.Parse(words(i).Substring(1), Globalization.CultureInfo.InvariantCulture)
                         If absoluteMode Then
                             currentY = y
                         Else
@@ -169,7 +169,7 @@ Public Class GTools
                     Continue For
                 End If
 
-                Dim words = SplitString(line)
+                Dim words = SplitString(line).Select(Function(w) w.Trim()).ToArray()
                 If words Is Nothing OrElse words.Length = 0 Then
                     Continue For
                 End If
@@ -193,22 +193,22 @@ Public Class GTools
                         absoluteMode = True
                     ElseIf word = "G91" Then
                         absoluteMode = False
-                    ElseIf word.StartsWith("G0") OrElse word.StartsWith("G1") OrElse word.StartsWith("G2") OrElse word.StartsWith("G3") Then
-                        motion = word.Substring(0, 2)
+                    ElseIf Regex.IsMatch(word, "^G0?[0-3]$") Then
+                        motion = "G" & word.Substring(word.Length - 1)
                     ElseIf word.StartsWith("X") Then
-                        Dim x = Double.Parse(word.Substring(1))
+                        Dim x = Double.Parse(word.Substring(1), Globalization.CultureInfo.InvariantCulture)
                         If absoluteMode Then endX = x Else endX += x
                     ElseIf word.StartsWith("Y") Then
-                        Dim y = Double.Parse(word.Substring(1))
+                        Dim y = Double.Parse(word.Substring(1), Globalization.CultureInfo.InvariantCulture)
                         If absoluteMode Then endY = y Else endY += y
                     ElseIf word.StartsWith("I") Then
-                        arcI = Double.Parse(word.Substring(1))
+                        arcI = Double.Parse(word.Substring(1), Globalization.CultureInfo.InvariantCulture)
                         hasArcI = True
                     ElseIf word.StartsWith("J") Then
-                        arcJ = Double.Parse(word.Substring(1))
+                        arcJ = Double.Parse(word.Substring(1), Globalization.CultureInfo.InvariantCulture)
                         hasArcJ = True
                     ElseIf word.StartsWith("R") Then
-                        arcR = Double.Parse(word.Substring(1))
+                        arcR = Double.Parse(word.Substring(1), Globalization.CultureInfo.InvariantCulture)
                         hasArcR = True
                     End If
                 Next
@@ -384,17 +384,17 @@ Public Class GTools
             Dim hasX As Boolean = False, hasY As Boolean = False
             For Each w In words
                 If w.StartsWith("X") Then
-                    Dim vx As Double = Double.Parse(w.Substring(1))
+                    Dim vx As Double = Double.Parse(w.Substring(1), Globalization.CultureInfo.InvariantCulture)
                     If absoluteMode Then endX = vx Else endX += vx
                     hasX = True
                 ElseIf w.StartsWith("Y") Then
-                    Dim vy As Double = Double.Parse(w.Substring(1))
+                    Dim vy As Double = Double.Parse(w.Substring(1), Globalization.CultureInfo.InvariantCulture)
                     If absoluteMode Then endY = vy Else endY += vy
                     hasY = True
                 ElseIf w.StartsWith("I") Then
-                    centerOffsetX = Double.Parse(w.Substring(1))
+                    centerOffsetX = Double.Parse(w.Substring(1), Globalization.CultureInfo.InvariantCulture)
                 ElseIf w.StartsWith("J") Then
-                    centerOffsetY = Double.Parse(w.Substring(1))
+                    centerOffsetY = Double.Parse(w.Substring(1), Globalization.CultureInfo.InvariantCulture)
                 End If
             Next
 
@@ -419,7 +419,7 @@ Public Class GTools
                     Dim theta As Double = startAngle + i * angleStep
                     Dim px As Double = centerX + radius * Math.Cos(theta)
                     Dim py As Double = centerY + radius * Math.Sin(theta)
-                    result.Add($"G1 X{px:0.###} Y{py:0.###}")
+                    result.Add(FormattableString.Invariant($"G1 X{px:0.###} Y{py:0.###}"))
                 Next
                 lastX = endX : lastY = endY
 
@@ -2299,13 +2299,13 @@ continueArc:
 
         'Move Z to SAFE original Height
         If state.ZUsed Then
-            startupGCode &= "G0 Z" & safeZHeight.ToString() & vbCrLf
+            startupGCode &= "G0 Z" & safeZHeight.ToString(Globalization.CultureInfo.InvariantCulture) & vbCrLf
         End If
         ' Move to XY
         If state.XUsed Or state.YUsed Then
             startupGCode &= "G0"
-            If state.XUsed Then startupGCode &= " X" & state.X.ToString()
-            If state.YUsed Then startupGCode &= " Y" & state.Y.ToString()
+            If state.XUsed Then startupGCode &= " X" & state.X.ToString(Globalization.CultureInfo.InvariantCulture)
+            If state.YUsed Then startupGCode &= " Y" & state.Y.ToString(Globalization.CultureInfo.InvariantCulture)
             startupGCode &= vbCrLf
         End If
 
@@ -2318,39 +2318,39 @@ continueArc:
 
         ' Spindle RPM
         If laserMode = False And (state.SpindleState = "M3" Or state.SpindleState = "M4") Then
-            startupGCode &= spindleMode & " S" & state.SpindleSpeed.ToString() & vbCrLf
+            startupGCode &= spindleMode & " S" & state.SpindleSpeed.ToString(Globalization.CultureInfo.InvariantCulture) & vbCrLf
             ' Dwell for spindle spin up
             If state.MaxDwellDuration > 0 Then
-                startupGCode &= "G4 P" & state.MaxDwellDuration.ToString() & vbCrLf
+                startupGCode &= "G4 P" & state.MaxDwellDuration.ToString(Globalization.CultureInfo.InvariantCulture) & vbCrLf
             End If
         End If
 
         ' Move to Z
         If state.ZUsed Then
-            startupGCode &= "G0 Z" & state.Z.ToString() & vbCrLf
+            startupGCode &= "G0 Z" & state.Z.ToString(Globalization.CultureInfo.InvariantCulture) & vbCrLf
         End If
 
         ' Rapid move to previous B and C positions if used
         If state.BUsed Then
-            startupGCode &= "G0 B" & state.B.ToString() & vbCrLf
+            startupGCode &= "G0 B" & state.B.ToString(Globalization.CultureInfo.InvariantCulture) & vbCrLf
         End If
         If state.CUsed Then
-            startupGCode &= "G0 C" & state.C.ToString() & vbCrLf
+            startupGCode &= "G0 C" & state.C.ToString(Globalization.CultureInfo.InvariantCulture) & vbCrLf
         End If
 
         ' For laser plasma recommended behavior, Spindle ON afterwards
         If laserMode = True And (state.SpindleState = "M3" Or state.SpindleState = "M4") Then
-            startupGCode &= state.SpindleState & " S" & state.SpindleSpeed.ToString() & vbCrLf
+            startupGCode &= state.SpindleState & " S" & state.SpindleSpeed.ToString(Globalization.CultureInfo.InvariantCulture) & vbCrLf
             ' Dwell after switching on
             If state.MaxDwellDuration > 0 Then
-                startupGCode &= "G4 P" & state.MaxDwellDuration.ToString() & vbCrLf
+                startupGCode &= "G4 P" & state.MaxDwellDuration.ToString(Globalization.CultureInfo.InvariantCulture) & vbCrLf
             End If
         End If
 
         ' Add Feed Rate and Plane
         Dim motionStr As String = ""
         ' A feed of 0 means none was found, and 1000 is written instead.
-        Dim feedStr As String = If(state.FeedRate = 0, 1000, state.FeedRate.ToString)
+        Dim feedStr As String = If(state.FeedRate = 0, 1000, state.FeedRate.ToString(Globalization.CultureInfo.InvariantCulture))
         If Not state.LastMotionType.Contains("(Not found") Then
            motionStr = state.LastMotionType
         End If
@@ -2424,20 +2424,19 @@ continueArc:
     End Function
 
     ''' <summary>
-    ''' The output has one entry per word, not per line. With ForceG68, any G68/G69 in the file is
-    ''' dropped and produces no entry.
+    ''' The output has one entry per word, not per line; a rotated move is one entry holding its command,
+    ''' X and Y. With ForceG68, any G68/G69 in the file is dropped and produces no entry.
     ''' </summary>
     Public Function ProcessG68GCode(gcodeLines As List(Of String), Optional ForceG68 As Boolean = False, Optional RotatePointX As Double = 0.0, Optional RotatePointY As Double = 0.0, Optional RotateAngle As Double = 0.0) As List(Of String)
         Dim processedLines As New List(Of String)
         Dim positionMode As Boolean = True ' True for G90, False for G91
         Dim selectedPlane As String = "G17"
-        Dim G68Active As Boolean = ForceG68
+        rotationActive = ForceG68
 
         If ForceG68 Then
-            Dim forcedPivot As New PointF(CSng(RotatePointX), CSng(RotatePointY))
+            rotationPoint = New PointF(CSng(RotatePointX), CSng(RotatePointY))
+            rotationAngle = RotateAngle
         End If
-        Dim rotationPoint As PointF
-        Dim rotationAngle As Double
 
         For i As Integer = 0 To gcodeLines.Count - 1
             ' Lines starting with ';', '(' or 'T' are skipped and produce no output.
@@ -2456,6 +2455,7 @@ continueArc:
                 currentWord &= c
             Next
             If currentWord.Length > 0 Then words.Add(currentWord.Trim())
+            Dim lineRotated As Boolean = False
 
             ' Check for G68, G69, G90, G91, G17, G18, G19
             For Each word In words
@@ -2477,18 +2477,21 @@ continueArc:
                         positionMode = False
                     Case "G68"
                         If ForceG68 Then Continue For
-                        G68Active = True
+                        rotationActive = True
                         ' Extract Rotation Point Code
                         rotationPoint = ExtractRotationPoint(line)
                         rotationAngle = ExtractRotationAngle(line)
                     Case "G69"
                         If ForceG68 Then Continue For
-                        G68Active = False
+                        rotationActive = False
                     Case Else
                         ' Process word with or without rotation
-                        If G68Active AndAlso selectedPlane = "G17" AndAlso IsMovementCommand(word) Then
-                            processedLines.Add(ProcessMovementWithRotation(word, positionMode))
-                        Else
+                        ' A rotated move takes its X and Y from the whole line, so the line's own X and Y
+                        ' words are not added again.
+                        If rotationActive AndAlso selectedPlane = "G17" AndAlso IsMovementCommand(word) Then
+                            processedLines.Add(ProcessMovementWithRotation(line, positionMode))
+                            lineRotated = True
+                        ElseIf Not (lineRotated AndAlso (word.StartsWith("X") OrElse word.StartsWith("Y"))) Then
                             processedLines.Add(word)
                         End If
                 End Select
@@ -2509,7 +2512,7 @@ continueArc:
         Dim pattern As String = "R(-?\d+(\.\d+)?)"
         Dim found As Match = Regex.Match(line, pattern)
         If found.Success Then
-            Return Convert.ToSingle(found.Groups(1).Value)
+            Return Convert.ToSingle(found.Groups(1).Value, Globalization.CultureInfo.InvariantCulture)
         End If
         Throw New InvalidOperationException("Rotation angle not found in G68 command line.")
     End Function
@@ -2546,19 +2549,19 @@ continueArc:
             currentY = rotatedPoint.Y
 
             ' Update the G-code line with the rotated coordinates
-            If x.HasValue Then newLine &= $" X{rotatedPoint.X.ToString("0.###")}"
-            If y.HasValue Then newLine &= $" Y{rotatedPoint.Y.ToString("0.###")}"
+            If x.HasValue Then newLine &= $" X{rotatedPoint.X.ToString("0.###", Globalization.CultureInfo.InvariantCulture)}"
+            If y.HasValue Then newLine &= $" Y{rotatedPoint.Y.ToString("0.###", Globalization.CultureInfo.InvariantCulture)}"
 
         Else
             ' Handle coordinates without rotation
             If x.HasValue Then
                 currentX = If(absMode, x.Value, currentX + x.Value)
-                newLine &= $" X{currentX.ToString("0.###")}"
+                newLine &= $" X{currentX.ToString("0.###", Globalization.CultureInfo.InvariantCulture)}"
             End If
 
             If y.HasValue Then
                 currentY = If(absMode, y.Value, currentY + y.Value)
-                newLine &= $" Y{currentY.ToString("0.###")}"
+                newLine &= $" Y{currentY.ToString("0.###", Globalization.CultureInfo.InvariantCulture)}"
             End If
         End If
 
@@ -2578,15 +2581,14 @@ continueArc:
         End If
     End Sub
     ''' <summary>
-    ''' The first match of the letter followed by a number. Convert.ToSingle uses the current
-    ''' culture.
+    ''' The first match of the letter followed by a number, read with the invariant culture.
     ''' </summary>
     Private Function ExtractCoordinate(line As String, coordinate As String) As Single?
         ' Extract the coordinate value (X or Y) from the line
         Dim pattern As String = coordinate & "(-?\d+(\.\d+)?)"
         Dim found = Regex.Match(line, pattern)
         If found.Success Then
-            Return Convert.ToSingle(found.Groups(1).Value)
+            Return Convert.ToSingle(found.Groups(1).Value, Globalization.CultureInfo.InvariantCulture)
         End If
         Return Nothing ' No coordinate found
     End Function
@@ -2615,7 +2617,7 @@ continueArc:
         Dim pattern As String = coordinate & "(-?\d+(\.\d+)?)"
         Dim found As Match = Regex.Match(line, pattern)
         If found.Success Then
-            Return Convert.ToSingle(found.Groups(1).Value)
+            Return Convert.ToSingle(found.Groups(1).Value, Globalization.CultureInfo.InvariantCulture)
         End If
         Return defaultValue
     End Function
@@ -2689,8 +2691,8 @@ continueArc:
         Dim gcode As String = ""
         gcode &= "G21 ; Set units to millimeters" & Environment.NewLine
         gcode &= "G17 ; Select XY plane" & Environment.NewLine
-        gcode &= $"F{feedRate} ; Set feed rate" & Environment.NewLine
-        gcode &= $"S{RPM} ; Set spindle speed" & Environment.NewLine
+        gcode &= FormattableString.Invariant($"F{feedRate} ; Set feed rate") & Environment.NewLine
+        gcode &= FormattableString.Invariant($"S{RPM} ; Set spindle speed") & Environment.NewLine
         gcode &= "G0 Z0 ; Move to safe height" & Environment.NewLine
 
         ' The thread depth is taken as half the pitch, so M6 (pitch 1) gives 0.5.
@@ -2703,12 +2705,13 @@ continueArc:
             Dim radius As Double = threadDepth
 
             ' Move to start position at the edge of the major diameter
-            gcode &= $"G0 X{-radius} Y0 ; Position to start of helix" & Environment.NewLine
+            gcode &= FormattableString.Invariant($"G0 X{-radius} Y0 ; Position to start of helix") & Environment.NewLine
 
+            ' One turn around (0,0) in 5 degree helical steps, Z falling from 0 to currentZ.
             For angle As Integer = 0 To 359 Step 5
-                Dim zIncrement As Double = (currentZ * (angle / 360))
-                gcode &= $"G1 Z{zIncrement} ; Move down" & Environment.NewLine
-                gcode &= "G3 I" & CStr(radius) & " J0 ; Counterclockwise circle" & Environment.NewLine
+                Dim zIncrement As Double = (currentZ * ((angle + 5) / 360))
+                Dim fromAngle As Double = Math.PI * (180 + angle) / 180, toAngle As Double = Math.PI * (185 + angle) / 180
+                gcode &= FormattableString.Invariant($"G3 X{radius * Math.Cos(toAngle):0.####} Y{radius * Math.Sin(toAngle):0.####} Z{zIncrement:0.####} I{-radius * Math.Cos(fromAngle):0.####} J{-radius * Math.Sin(fromAngle):0.####} ; Counterclockwise helix") & Environment.NewLine
             Next
 
             gcode &= "G1 Z0 ; Return to safe height" & Environment.NewLine
@@ -2728,17 +2731,17 @@ continueArc:
 
         ' Start code
         sb.AppendLine("G99")
-        sb.AppendLine($"G00 X{majorDiameter / 2} Y0 Z{retractHeight:F2}")
-        sb.AppendLine($"G01 F{plungeFeedRate} Z{helicalDepth:F2}")
+        sb.AppendLine(FormattableString.Invariant($"G00 X{majorDiameter / 2} Y0 Z{retractHeight:F2}"))
+        sb.AppendLine(FormattableString.Invariant($"G01 F{plungeFeedRate} Z{helicalDepth:F2}"))
 
         ' The upper bound is length / pitch rounded to an Integer and is inclusive, so length 10
         ' with pitch 1.5 runs i = 0 to 7.
         For i As Integer = 0 To length / pitch
-            ' Helical move up
-            sb.AppendLine($"{vbCrLf}{vbTab}{vbTab}{vbTab}{vbTab}G02 F{feedRate}{vbCrLf}{vbTab}{vbTab}{vbTab}{vbTab}X{majorDiameter / 2} Y{pitch * i}{vbCrLf}{vbTab}{vbTab}{vbTab}{vbTab}I{helicalRadius} J0{vbCrLf}{vbTab}{vbTab}{vbTab}{vbTab}Z{helicalDepth:F2}{vbCrLf}{vbTab}{vbTab}{vbTab}")
+            ' Clockwise circle at the height reached
+            sb.AppendLine(FormattableString.Invariant($"G02 F{feedRate} X{majorDiameter / 2} Y0 I{helicalRadius} J0 Z{helicalDepth + pitch * i:F2}"))
 
-            ' Helical move down
-            sb.AppendLine($"{vbCrLf}{vbTab}{vbTab}{vbTab}{vbTab}G03 F{feedRate}{vbCrLf}{vbTab}{vbTab}{vbTab}{vbTab}X{majorDiameter / 2} Y{pitch * (i + 1)}{vbCrLf}{vbTab}{vbTab}{vbTab}{vbTab}I{-helicalRadius} J0{vbCrLf}{vbTab}{vbTab}{vbTab}{vbTab}Z{helicalDepth:F2}{vbCrLf}{vbTab}{vbTab}{vbTab}")
+            ' Counterclockwise helical move up by one pitch
+            sb.AppendLine(FormattableString.Invariant($"G03 F{feedRate} X{majorDiameter / 2} Y0 I{-helicalRadius} J0 Z{helicalDepth + pitch * (i + 1):F2}"))
         Next
 
         ' Safety

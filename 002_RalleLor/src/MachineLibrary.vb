@@ -329,7 +329,7 @@ Public Module MachineLibrary
         ' Only the machine lines are needed here. The last id and job types are read and
         ' discarded.
         Dim ignoredLast As String = Nothing : Dim ignoredJobTypes As Dictionary(Of String, String) = Nothing
-        Dim fromFile = ReadStore(ignoredLast, ignoredJobTypes)
+        Dim fromFile = If(ReadStore(ignoredLast, ignoredJobTypes), New List(Of MachineDef)())
         Dim result = New List(Of MachineDef)()
         For Each factory In FactoryMachines()
             ' A stored edit replaces the whole factory entry. Fields are not merged.
@@ -354,6 +354,8 @@ Public Module MachineLibrary
         Dim lastId As String = Nothing : Dim jobTypes As Dictionary(Of String, String) = Nothing
         ' The file is read first so the last id and job types carry over into the rewrite.
         Dim existing = ReadStore(lastId, jobTypes)
+        ' A store that could not be read is not overwritten.
+        If existing Is Nothing Then Return False
         Dim toWrite = New List(Of MachineDef)()
         If machines IsNot Nothing Then
             toWrite.AddRange(machines)
@@ -385,7 +387,8 @@ Public Module MachineLibrary
         ' The machines are written back exactly as read, because the file already holds only
         ' edits and user machines. Setting the last id rewrites the whole file but never
         ' changes its machine or job-type lines.
-        WriteStore(ReadStore(lastId, jobTypes), If(id, ""), jobTypes, alreadyFiltered:=True)
+        Dim all = ReadStore(lastId, jobTypes)
+        If all IsNot Nothing Then WriteStore(all, If(id, ""), jobTypes, alreadyFiltered:=True)
     End Sub
 
     ''' <summary>Per-machine remembered job type (machine id → Job Setup job-type text).
@@ -406,6 +409,7 @@ Public Module MachineLibrary
         If String.IsNullOrEmpty(id) Then Return
         Dim lastId As String = Nothing : Dim jobTypes As Dictionary(Of String, String) = Nothing
         Dim all = ReadStore(lastId, jobTypes)
+        If all Is Nothing Then Return
         ' The text is trimmed, so a whitespace-only value clears the entry.
         Dim value = If(jobTypeText, "").Trim()
         Dim prior As String = Nothing
@@ -471,8 +475,9 @@ Public Module MachineLibrary
                 End If
             Next
         Catch
+            ' A file that exists but cannot be read gives Nothing, so no caller writes over it.
+            Return Nothing
         End Try
-        ' Any read error is swallowed, and whatever was parsed before it is returned.
         Return result
     End Function
 
