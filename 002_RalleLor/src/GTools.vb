@@ -1023,9 +1023,9 @@ continueArc:
             Dim material As String = ""
             Dim cultureInfo As Globalization.CultureInfo = Globalization.CultureInfo.InvariantCulture
             ' Per axis state: 0 = start coords, 1 = work coords, 2 = unknown (excluded)
-            Dim stateX As Integer = 0
-            Dim stateY As Integer = 0
-            Dim stateZ As Integer = 0
+            Dim stateX As Integer = PosStart
+            Dim stateY As Integer = PosStart
+            Dim stateZ As Integer = PosStart
             Dim ProbeCount As Integer = 0
             Dim ProbeModalCount As Integer = 0
             Dim ProbeModalLine As Integer = 0
@@ -1234,7 +1234,7 @@ continueArc:
                     ' before it changes.
                     If rezeroToken OrElse (rezeroCmd AndAlso lWord = 20) Then
                         ' Rezero line (G92 or G10 L20). Fold the pre rezero position first.
-                        FoldLegacy(If(dX, 2, stateX), If(dY, 2, stateY), If(dZ, 2, stateZ), xf, yf, zf, bXMin, bXMax, bYMin, bYMax, bZMin, bZMax)
+                        FoldLegacy(If(dX, PosUnknown, stateX), If(dY, PosUnknown, stateY), If(dZ, PosUnknown, stateZ), xf, yf, zf, bXMin, bXMax, bYMin, bYMax, bZMin, bZMax)
                         ' Note this was a rezero line
                         If RezeroFirstLine = 0 Then RezeroFirstLine = gNumberOfLines
                         ' Axes named on any rezero line are listed in RezeroAxes. An axis left
@@ -1244,43 +1244,43 @@ continueArc:
                         rezeroY = rezeroY OrElse dY
                         rezeroZ = rezeroZ OrElse dZ
                         ' Probed axes that get rezeroed
-                        If dX AndAlso stateX = 2 AndAlso xProbe.Count > 0 Then xProbe.Rezeroed = True
-                        If dY AndAlso stateY = 2 AndAlso yProbe.Count > 0 Then yProbe.Rezeroed = True
-                        If dZ AndAlso stateZ = 2 AndAlso zProbe.Count > 0 Then zProbe.Rezeroed = True
+                        If dX AndAlso stateX = PosUnknown AndAlso xProbe.Count > 0 Then xProbe.Rezeroed = True
+                        If dY AndAlso stateY = PosUnknown AndAlso yProbe.Count > 0 Then yProbe.Rezeroed = True
+                        If dZ AndAlso stateZ = PosUnknown AndAlso zProbe.Count > 0 Then zProbe.Rezeroed = True
                         ' The rezero value becomes the position, and the axis switches to work
                         ' coordinates.
                         If dX Then
                             xf = rX
-                            stateX = 1
+                            stateX = PosWork
                         End If
                         If dY Then
                             yf = rY
-                            stateY = 1
+                            stateY = PosWork
                         End If
                         If dZ Then
                             zf = rZ
-                            stateZ = 1
+                            stateZ = PosWork
                         End If
                     ElseIf rezeroCmd OrElse toolOffset Then
                         ' Other G10 forms or tool offset. Fold the current position
-                        FoldLegacy(If(dX, 2, stateX), If(dY, 2, stateY), If(dZ, 2, stateZ), xf, yf, zf, bXMin, bXMax, bYMin, bYMax, bZMin, bZMax)
+                        FoldLegacy(If(dX, PosUnknown, stateX), If(dY, PosUnknown, stateY), If(dZ, PosUnknown, stateZ), xf, yf, zf, bXMin, bXMax, bYMin, bYMax, bZMin, bZMax)
                     ElseIf machineMove Then
                         ' G53 machine coords, fold prior side and note machine coord
-                        FoldLegacy(If(dX, 2, stateX), If(dY, 2, stateY), If(dZ, 2, stateZ), xf, yf, zf, bXMin, bXMax, bYMin, bYMax, bZMin, bZMax)
+                        FoldLegacy(If(dX, PosUnknown, stateX), If(dY, PosUnknown, stateY), If(dZ, PosUnknown, stateZ), xf, yf, zf, bXMin, bXMax, bYMin, bYMax, bZMin, bZMax)
                         ' G53 targets are machine coordinates. They are kept apart, and the axis
                         ' becomes unknown because the work position after the move cannot be known
                         ' here.
                         If dX Then
                             g53X.Add(rX, gNumberOfLines)
-                            stateX = 2
+                            stateX = PosUnknown
                         End If
                         If dY Then
                             g53Y.Add(rY, gNumberOfLines)
-                            stateY = 2
+                            stateY = PosUnknown
                         End If
                         If dZ Then
                             g53Z.Add(rZ, gNumberOfLines)
-                            stateZ = 2
+                            stateZ = PosUnknown
                         End If
                     Else
                         ' Feed move or probe before any F word was given
@@ -1310,7 +1310,7 @@ continueArc:
                             ' A probe ends at an unknown spot. RecordProbe sees the axis state
                             ' from before the probe, and only afterwards do the probed axes become
                             ' state 2. The positions are still advanced to the programmed targets.
-                            FoldLegacy(If(dX, 2, stateX), If(dY, 2, stateY), If(dZ, 2, stateZ), xf, yf, zf, bXMin, bXMax, bYMin, bYMax, bZMin, bZMax)
+                            FoldLegacy(If(dX, PosUnknown, stateX), If(dY, PosUnknown, stateY), If(dZ, PosUnknown, stateZ), xf, yf, zf, bXMin, bXMax, bYMin, bYMax, bZMin, bZMax)
                             ProbeCount += 1
                             If Not probeLine Then
                                 ' Probe by modal G38 without G38 on this line
@@ -1322,15 +1322,15 @@ continueArc:
                             End If
                             If dX Then
                                 RecordProbe(xProbe, absoluteMode, rX, xf, rNewX, stateX, gNumberOfLines)
-                                stateX = 2
+                                stateX = PosUnknown
                             End If
                             If dY Then
                                 RecordProbe(yProbe, absoluteMode, rY, yf, rNewY, stateY, gNumberOfLines)
-                                stateY = 2
+                                stateY = PosUnknown
                             End If
                             If dZ Then
                                 RecordProbe(zProbe, absoluteMode, rZ, zf, rNewZ, stateZ, gNumberOfLines)
-                                stateZ = 2
+                                stateZ = PosUnknown
                             End If
                             xf = rNewX
                             yf = rNewY
@@ -1351,16 +1351,16 @@ continueArc:
                                 ' Only an absolute move makes the axis position known in work
                                 ' coordinates. A relative move keeps the axis in whatever state it
                                 ' had.
-                                If dX Then stateX = 1
-                                If dY Then stateY = 1
-                                If dZ Then stateZ = 1
+                                If dX Then stateX = PosWork
+                                If dY Then stateY = PosWork
+                                If dZ Then stateZ = PosWork
                             End If
                             If currentMode = 2 OrElse currentMode = 3 Then
                                 ' Arc support, center from I/J or R
                                 If dI OrElse dJ OrElse dR Then
                                     ' The arc bulge is only added when both X and Y positions are
                                     ' usable, because the center needs both.
-                                    If stateX <> 2 AndAlso stateY <> 2 Then
+                                    If stateX <> PosUnknown AndAlso stateY <> PosUnknown Then
                                         Dim cX As Single = 0.0F     ' Arc center X
                                         Dim cY As Single = 0.0F
                                         Dim arcSpot As Boolean = False
@@ -1425,17 +1425,17 @@ continueArc:
                             End If
 
                             ' Cumulate legacy bounds
-                            If stateX <> 2 Then
+                            If stateX <> PosUnknown Then
                                 ' Legacy bounds take the end point of every move in a known state,
                                 ' rapids included. Size and offsets are built from them.
                                 bXMin = System.Math.Min(bXMin, rNewX)
                                 bXMax = System.Math.Max(bXMax, rNewX)
                             End If
-                            If stateY <> 2 Then
+                            If stateY <> PosUnknown Then
                                 bYMin = System.Math.Min(bYMin, rNewY)
                                 bYMax = System.Math.Max(bYMax, rNewY)
                             End If
-                            If stateZ <> 2 Then
+                            If stateZ <> PosUnknown Then
                                 bZMin = System.Math.Min(bZMin, rNewZ)
                                 bZMax = System.Math.Max(bZMax, rNewZ)
                             End If
@@ -1531,15 +1531,15 @@ continueArc:
     Private Shared Sub FoldLegacy(ByVal sx As Integer, ByVal sy As Integer, ByVal sz As Integer, ByVal x As Single, ByVal y As Single, ByVal z As Single,
             ByRef minX As Single, ByRef maxX As Single, ByRef minY As Single, ByRef maxY As Single, ByRef minZ As Single, ByRef maxZ As Single)
         ' Folds the current position into the bounds for every axis not in state 2.
-        If Not sx = 2 Then
+        If Not sx = PosUnknown Then
             minX = System.Math.Min(minX, x)
             maxX = System.Math.Max(maxX, x)
         End If
-        If Not sy = 2 Then
+        If Not sy = PosUnknown Then
             minY = System.Math.Min(minY, y)
             maxY = System.Math.Max(maxY, y)
         End If
-        If Not sz = 2 Then
+        If Not sz = PosUnknown Then
             minZ = System.Math.Min(minZ, z)
             maxZ = System.Math.Max(maxZ, z)
         End If
@@ -1549,9 +1549,9 @@ continueArc:
     ' normally starting span is is used until cut begins. Work span goes on all moving gcode until rezero
     Private Shared Sub FoldSpan(ByVal state As Integer, ByVal startSpan As PosSpan, ByVal workSpan As PosSpan, ByVal v As Single)
         ' State 1 goes to the work span, state 0 to the start span, and state 2 is dropped.
-        If state = 1 Then
+        If state = PosWork Then
             workSpan.Add(v)   ' real job, work system
-        ElseIf state = 0 Then
+        ElseIf state = PosStart Then
             startSpan.Add(v)   ' sub-start band
         End If                      ' state 2 = excluded
     End Sub
@@ -1563,17 +1563,17 @@ continueArc:
         ' the axis is unknown.
         If Not absMode Then
             info.AddTravel(System.Math.Abs(word), line)
-            If state = 0 Then
+            If state = PosStart Then
                 info.AddRel(target)
                 ' relative moves do not go to abs
             End If
-            If state = 1 Then
+            If state = PosWork Then
                 info.AddAbs(target)
             End If
         Else
             ' An absolute probe's travel is only known when the axis is in work coordinates;
             ' otherwise 0 is recorded. Its target always goes to the absolute span.
-            info.AddTravel(If(state = 1, System.Math.Abs(target - current), 0.0F), line)
+            info.AddTravel(If(state = PosWork, System.Math.Abs(target - current), 0.0F), line)
             info.AddAbs(target)
         End If
     End Sub
