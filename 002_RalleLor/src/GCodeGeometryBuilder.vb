@@ -469,7 +469,7 @@ Public Class GCodeGeometryBuilder
         ' G20 multiplies X, Y, Z, I, J, R and F by 25.4, so X1 under G20 becomes 25.4.
         Dim unitScale As Double = 1.0 ' 1 = mm (default/G21), 25.4 = inches (G20)
         ' Only G20 sets this. G21 just restores the default scale.
-        Dim scaleEstablished As Boolean = False
+        Dim imperialSeen As Boolean = False
         _DetectedImperial = False
         _UnitsDeclared = False
 
@@ -555,8 +555,8 @@ Public Class GCodeGeometryBuilder
                 Dim tempTargetX = 0.0
                 Dim tempTargetY = 0.0
                 Dim tempTargetZ = 0.0
-                Dim hasLoop = False
-                Dim loopIterCount = -1
+                Dim hasG10 = False
+                Dim lWord = -1
 
                 ' Each line starts from the current position, so axes it omits keep their
                 ' values.
@@ -586,10 +586,10 @@ Public Class GCodeGeometryBuilder
                                 Case 10
                                     ' On its own, G10 neither draws nor moves the position.
                                     ' Only with L20 does it set the position, below.
-                                    hasLoop = True
+                                    hasG10 = True
                                 Case 20
                                     unitScale = 25.4
-                                    scaleEstablished = True
+                                    imperialSeen = True
                                     _UnitsDeclared = True
                                 Case 21
                                     unitScale = 1.0
@@ -710,11 +710,11 @@ Public Class GCodeGeometryBuilder
                             CultureInfo.InvariantCulture, pVal) Then
                         End If
                     ElseIf token.StartsWith("L") AndAlso token.Length > 1 Then
-                        ' loopIterCount stays -1 without an L word. An L word that fails to
+                        ' lWord stays -1 without an L word. An L word that fails to
                         ' parse sets it to 0.
                         Integer.TryParse(token.Substring(1),
                             Globalization.NumberStyles.Integer,
-                            CultureInfo.InvariantCulture, loopIterCount)
+                            CultureInfo.InvariantCulture, lWord)
                     End If
                 Next
 
@@ -727,11 +727,11 @@ Public Class GCodeGeometryBuilder
                 ' G92 and G10 L20 set the current position to the given values without
                 ' drawing. Axes not given keep their position, and in G91 the values are not
                 ' added.
-                If hasG92 OrElse (hasLoop AndAlso loopIterCount = 20) Then
+                If hasG92 OrElse (hasG10 AndAlso lWord = 20) Then
                     If haveX Then currentX = tempTargetX
                     If haveY Then currentY = tempTargetY
                     If haveZ Then currentZ = tempTargetZ
-                ElseIf Not hasLoop AndAlso Not hasG43 AndAlso Not hasG53 Then
+                ElseIf Not hasG10 AndAlso Not hasG43 AndAlso Not hasG53 Then
                     If hasG28G30 Then
                         ' G28/G30: rapid to the given intermediate position
                         If targetX <> currentX OrElse targetY <> currentY OrElse targetZ <> currentZ Then
@@ -829,7 +829,7 @@ Public Class GCodeGeometryBuilder
         If Not positionSeen Then
             ' No positional coordinates appeared in geometry;
             ' fall back to whether G20 was declared.
-            _DetectedImperial = scaleEstablished
+            _DetectedImperial = imperialSeen
         End If
 
         ' With no drawn point, a fixed 100 x 100 x 10 box at the origin is reported instead of

@@ -476,7 +476,7 @@ Public Class GTools
             Dim endX = lastX, endY = lastY, endZ = lastZ
             Dim offI = 0.0, offJ = 0.0, offR = 0.0
             Dim hasX = False, hasY = False, hasZ = False, hasR = False, hasF = False
-            Dim geeNo As Boolean = False
+            Dim otherGWord As Boolean = False
             Dim arcHasOffset As Boolean = False
             Dim newF = lastF
 
@@ -496,7 +496,7 @@ Public Class GTools
                     motion = "G3"
                 ElseIf token.StartsWith("G") AndAlso token.Length > 1 Then
                     ' Some other G command we don't handle
-                    geeNo = True
+                    otherGWord = True
                 Else
                     ' Check all words, in case post w/o gcodes in line or only change one etc.
                     If token.StartsWith("X") Then
@@ -550,9 +550,9 @@ Public Class GTools
 
             Dim currentMotion = motion
             ' A line with coordinates but no motion word reuses the last G0-G3. A line with some
-            ' other G word (geeNo) and no motion word is copied as is, so it is never split as an
+            ' other G word (otherGWord) and no motion word is copied as is, so it is never split as an
             ' arc.
-            If currentMotion = "" AndAlso Not geeNo Then
+            If currentMotion = "" AndAlso Not otherGWord Then
                 ' No G code on line, Z move only or something like that.
                 If hasX OrElse hasY OrElse hasZ OrElse arcHasOffset OrElse hasR Then
                     currentMotion = lastMotion
@@ -632,9 +632,9 @@ Public Class GTools
                 If maxConv <= 0 Then maxConv = defaultChordTolerance
 
                 ' Relative deviation allowed for this radius
-                Dim maxRadialAngle = Math.Min(1.0, maxConv / radius)
+                Dim relativeDeviation = Math.Min(1.0, maxConv / radius)
                 ' Segment angle so the chord stays within the tolerance
-                Dim maxSegAngle As Double = 2.0 * Math.Acos(1.0 - (maxRadialAngle))
+                Dim maxSegAngle As Double = 2.0 * Math.Acos(1.0 - (relativeDeviation))
                 If maxSegAngle > maxArcStep Then
                     maxSegAngle = maxArcStep ' Clamp to max 22.5 degrees
                 End If
@@ -1393,31 +1393,31 @@ continueArc:
                                             ' Expand the legacy bounds with the arc bulge
                                             UpdateArcBounds(xf, yf, rNewX, rNewY, cX, cY, currentMode = 2, bXMin, bXMax, bYMin, bYMax)
                                             ' Arc extremes on their own for the spans
-                                            Dim onH As Single = Single.MaxValue
+                                            Dim arcMinX As Single = Single.MaxValue
                                             ' Separate bounds for this arc alone start at the
                                             ' sentinels. They stay at Single.MaxValue when the arc
                                             ' crosses no 0/90/180/270° point, and the X and Y
                                             ' pairs are always set together.
-                                            Dim onI As Single = Single.MinValue
-                                            Dim onJ As Single = Single.MaxValue
-                                            Dim njJ As Single = Single.MinValue
-                                            UpdateArcBounds(xf, yf, rNewX, rNewY, cX, cY, currentMode = 2, onH, onI, onJ, njJ)
-                                            If onH <> Single.MaxValue Then
-                                                FoldSpan(stateX, jStartX, jCurrentX, onH)
-                                                FoldSpan(stateX, jStartX, jCurrentX, onI)
+                                            Dim arcMaxX As Single = Single.MinValue
+                                            Dim arcMinY As Single = Single.MaxValue
+                                            Dim arcMaxY As Single = Single.MinValue
+                                            UpdateArcBounds(xf, yf, rNewX, rNewY, cX, cY, currentMode = 2, arcMinX, arcMaxX, arcMinY, arcMaxY)
+                                            If arcMinX <> Single.MaxValue Then
+                                                FoldSpan(stateX, jStartX, jCurrentX, arcMinX)
+                                                FoldSpan(stateX, jStartX, jCurrentX, arcMaxX)
                                             End If
-                                            If onJ <> Single.MaxValue Then
-                                                FoldSpan(stateY, jStartY, jCurrentY, onJ)
-                                                FoldSpan(stateY, jStartY, jCurrentY, njJ)
+                                            If arcMinY <> Single.MaxValue Then
+                                                FoldSpan(stateY, jStartY, jCurrentY, arcMinY)
+                                                FoldSpan(stateY, jStartY, jCurrentY, arcMaxY)
                                             End If
                                             ' Same for the cut range
-                                            If onH <> Single.MaxValue Then
-                                                FoldSpan(stateX, cStartX, cCurrentX, onH)
-                                                FoldSpan(stateX, cStartX, cCurrentX, onI)
+                                            If arcMinX <> Single.MaxValue Then
+                                                FoldSpan(stateX, cStartX, cCurrentX, arcMinX)
+                                                FoldSpan(stateX, cStartX, cCurrentX, arcMaxX)
                                             End If
-                                            If onJ <> Single.MaxValue Then
-                                                FoldSpan(stateY, cStartY, cCurrentY, onJ)
-                                                FoldSpan(stateY, cStartY, cCurrentY, njJ)
+                                            If arcMinY <> Single.MaxValue Then
+                                                FoldSpan(stateY, cStartY, cCurrentY, arcMinY)
+                                                FoldSpan(stateY, cStartY, cCurrentY, arcMaxY)
                                             End If
                                         End If
                                     End If
@@ -1984,10 +1984,10 @@ continueArc:
             ' Lines with coordinate system offsets or machine moves (G10/G92/G53 etc.) do not move the work position
             Dim offsetOnLine As Boolean = False
             For Each word In words
-                Dim gts = word.Trim().ToUpperInvariant()
-                If gts.Length >= 2 AndAlso gts(0) = "G"c Then
+                Dim wordUpper = word.Trim().ToUpperInvariant()
+                If wordUpper.Length >= 2 AndAlso wordUpper(0) = "G"c Then
                     ' The G number is read without leading zeros, so G053 compares as G53.
-                    Dim gnum As String = "G" & New String(gts.Substring(1).TakeWhile(Function(ch) Char.IsDigit(ch) OrElse ch = "."c).ToArray()).TrimStart("0"c)
+                    Dim gnum As String = "G" & New String(wordUpper.Substring(1).TakeWhile(Function(ch) Char.IsDigit(ch) OrElse ch = "."c).ToArray()).TrimStart("0"c)
                     If gnum = "G53" OrElse gnum = "G10" OrElse gnum = "G92" OrElse gnum = "G28" OrElse gnum = "G30" OrElse gnum.StartsWith("G38") OrElse gnum.StartsWith("G43") _
                     OrElse gnum.StartsWith("G92.") OrElse gnum.StartsWith("G28.") OrElse gnum.StartsWith("G30.") Then
                         offsetOnLine = True
@@ -2240,7 +2240,7 @@ continueArc:
 
         Select Case currentPlane
             Case "G17" ' XY Plane. Mirror arc offsets between start and center for G2 (CW), oppposite for G3 (CCW)
-                Dim rObliteration As Single = Math.Sqrt(ijk(0) * ijk(0) + ijk(1) * ijk(1))
+                Dim radius As Single = Math.Sqrt(ijk(0) * ijk(0) + ijk(1) * ijk(1))
                 Dim angRef As Single = Math.Atan2(ijk(1), ijk(0))
                 ' Mirror-offset arc axis, either choice according to the current motion
                 If arcMode = "G2" Then
@@ -2248,22 +2248,22 @@ continueArc:
                 Else
                     angRef += Math.PI  ' Counterclockwise
                 End If
-                endX = newX + rObliteration * Math.Cos(angRef)
-                endY = newY + rObliteration * Math.Sin(angRef)
+                endX = newX + radius * Math.Cos(angRef)
+                endY = newY + radius * Math.Sin(angRef)
                 endZ = z ' No Z in XY plane
             Case "G18" ' ZX Plane
-                Dim rObliteration As Single = Math.Sqrt(ijk(0) * ijk(0) + ijk(2) * ijk(2))
+                Dim radius As Single = Math.Sqrt(ijk(0) * ijk(0) + ijk(2) * ijk(2))
                 Dim angRef As Single = Math.Atan2(ijk(2), ijk(0))
                 If arcMode = "G2" Then
                     angRef -= Math.PI  ' Clockwise
                 Else
                     angRef += Math.PI  ' Counterclockwise
                 End If
-                endX = newX + rObliteration * Math.Cos(angRef)
+                endX = newX + radius * Math.Cos(angRef)
                 endY = y ' No Y in ZX plane
-                endZ = newZ + rObliteration * Math.Sin(angRef)
+                endZ = newZ + radius * Math.Sin(angRef)
             Case "G19" ' YZ Plane
-                Dim rObliteration As Single = Math.Sqrt(ijk(1) * ijk(1) + ijk(2) * ijk(2))
+                Dim radius As Single = Math.Sqrt(ijk(1) * ijk(1) + ijk(2) * ijk(2))
                 Dim angRef As Single = Math.Atan2(ijk(2), ijk(1))
                 If arcMode = "G2" Then
                     angRef -= Math.PI  ' Clockwise
@@ -2271,8 +2271,8 @@ continueArc:
                     angRef += Math.PI  ' Counterclockwise
                 End If
                 endX = x ' No X in YZ plane
-                endY = newY + rObliteration * Math.Cos(angRef)
-                endZ = newZ + rObliteration * Math.Sin(angRef)
+                endY = newY + radius * Math.Cos(angRef)
+                endZ = newZ + radius * Math.Sin(angRef)
         End Select
         result(0) = endX
         result(1) = endY
